@@ -329,7 +329,7 @@ Module Module1
                 Dim objService As New ManagementObject(svcScope, New ManagementPath(itm.Path), New ObjectGetOptions)
                 objService.Get()
                 objService("SDSearchCode") = itm.SDSearchCode
-                objService("SystemName") = vbNull
+                objService("SystemName") = Nothing
                 objService.Put()
             Next
 

@@ -1,0 +1,49 @@
+' Runs the built OVSDSync.exe under mono, as its users do, from a folder of its own that holds a
+' copy of the program and of the sample WMI repository.
+Public Class Program
+    Public Shared ReadOnly Checkout As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+    Public Shared ReadOnly Configuration As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ovsdsync-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        CopyFolder(Path.Combine(Checkout, "src", "bin", Configuration, "net48"), Folder)
+        File.Copy(Path.Combine(Checkout, "stubs", "System.Management", "root", "hewlettpackard", "openview", "data.xml"), RepositoryFile, True)
+    End Sub
+
+    Public Shared Sub CopyFolder(strFrom As String, strTo As String)
+        For Each strFile As String In Directory.GetFiles(strFrom, "*", SearchOption.AllDirectories)
+            Dim strCopy As String = strTo & strFile.Substring(strFrom.Length)
+            Directory.CreateDirectory(Path.GetDirectoryName(strCopy))
+            File.Copy(strFile, strCopy)
+        Next
+    End Sub
+
+    Public ReadOnly Property RepositoryFile As String
+        Get
+            Return Path.Combine(Folder, "root", "hewlettpackard", "openview", "data.xml")
+        End Get
+    End Property
+
+    Public Property Repository As XDocument
+        Get
+            Return XDocument.Load(RepositoryFile)
+        End Get
+        Set(value As XDocument)
+            value.Save(RepositoryFile)
+        End Set
+    End Property
+
+    ' The named class of the repository, or Nothing.
+    Public Shared Function ClassOf(repository As XDocument, className As String) As XElement
+        Return repository.Root.<class>.FirstOrDefault(Function(c) c.@name = className)
+    End Function
+
+    Public Function Run() As String
+        Dim info As New ProcessStartInfo("mono", "OVSDSync.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(info)
+            Dim strOutput As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return strOutput
+        End Using
+    End Function
+End Class
