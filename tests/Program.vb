@@ -24,14 +24,23 @@ Public Class Program
         End Get
     End Property
 
-    Public Property Repository As XDocument
+    Public ReadOnly Property Repository As XDocument
         Get
             Return XDocument.Load(RepositoryFile)
         End Get
-        Set(value As XDocument)
-            value.Save(RepositoryFile)
-        End Set
     End Property
+
+    Public Sub EditRepository(edit As Action(Of XDocument))
+        Dim repository As XDocument = Me.Repository
+        edit(repository)
+        repository.Save(RepositoryFile)
+    End Sub
+
+    ' Points OVSDSync.exe.config's connection string at the SQL Server stand-in's port.
+    Public Sub UsePort(nPort As Integer)
+        Dim strConfig As String = Path.Combine(Folder, "OVSDSync.exe.config")
+        File.WriteAllText(strConfig, Text.RegularExpressions.Regex.Replace(File.ReadAllText(strConfig), "data source=localhost[^;]*", "data source=localhost," & nPort))
+    End Sub
 
     ' The named class of the repository, or Nothing.
     Public Shared Function ClassOf(repository As XDocument, className As String) As XElement

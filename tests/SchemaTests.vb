@@ -12,9 +12,7 @@ Public Class SchemaTests
     <Fact>
     Public Sub ClassThatCannotChangeEndsInException()
         Dim program As New Program()
-        Dim repository As XDocument = program.Repository
-        Program.ClassOf(repository, "OV_Service").Remove()
-        program.Repository = repository
+        program.EditRepository(Sub(r) Program.ClassOf(r, "OV_Service").Remove())
         Dim strOutput As String = program.Run()
         Assert.Contains("Could not add SDSearchCode property to OV_Service", strOutput)
         Assert.Contains("Exception caught:", strOutput)
