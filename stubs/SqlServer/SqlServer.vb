@@ -172,7 +172,6 @@ Module SqlServer
     Private Function Run(ByRef strDatabase As String, strSql As String, parameters As Dictionary(Of String, Object)) As Integer
         SyncLock Databases
             Dim data As DataSet = Open(strDatabase)
-            Dim strFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, data.DataSetName & ".xml")
             Dim m As Match = Regex.Match(strSql, "^\s*use\s+\[?(\w+)\]?\s*$", Shape)
             If m.Success Then
                 strDatabase = Open(m.Groups(1).Value).DataSetName
@@ -185,67 +184,72 @@ Module SqlServer
                 End If
                 Return -1
             End If
-            m = Regex.Match(strSql, "^\s*drop\s+table\s+\[dbo\]\.\[(\w+)\]\s*$", Shape)
-            If m.Success Then
-                data.Tables.Remove(TableOf(data, m.Groups(1).Value))
-                data.WriteXml(strFile, XmlWriteMode.WriteSchema)
-                Return -1
-            End If
-            m = Regex.Match(strSql, "^\s*create\s+table\s+\[dbo\]\.\[(\w+)\]\s*\((.*)\)\s*on\s+\[primary\]\s*$", Shape)
-            If m.Success Then
-                If data.Tables.Contains(m.Groups(1).Value) Then Throw New InvalidOperationException("There is already an object named '" & m.Groups(1).Value & "' in the database.")
-                Dim table As New DataTable(m.Groups(1).Value)
-                For Each strColumn As String In m.Groups(2).Value.Split(","c)
-                    Dim c As Match = Regex.Match(strColumn, "^\s*\[(\w+)\]\s*\[nvarchar\]\s*\((\d+)\)(.*)$", Shape)
-                    If Not c.Success Then Throw New InvalidOperationException("Incorrect syntax near '" & strColumn.Trim() & "'.")
-                    table.Columns.Add(New DataColumn(c.Groups(1).Value, GetType(String)) With {
-                        .MaxLength = Integer.Parse(c.Groups(2).Value),
-                        .AllowDBNull = Not Regex.IsMatch(c.Groups(3).Value, "\bnot\s+null\b", Shape)})
-                Next
-                data.Tables.Add(table)
-                data.WriteXml(strFile, XmlWriteMode.WriteSchema)
-                Return -1
-            End If
-            m = Regex.Match(strSql, "^\s*alter\s+table\s+\[dbo\]\.\[(\w+)\]\s+with\s+nocheck\s+add\s+constraint\s+\[(\w+)\]\s+primary\s+key\s+clustered\s*\(\s*\[(\w+)\]\s*\)\s*on\s+\[primary\]\s*$", Shape)
-            If m.Success Then
-                Dim table As DataTable = TableOf(data, m.Groups(1).Value)
-                table.Constraints.Add(New UniqueConstraint(m.Groups(2).Value, table.Columns(m.Groups(3).Value), True))
-                data.WriteXml(strFile, XmlWriteMode.WriteSchema)
-                Return -1
-            End If
-            m = Regex.Match(strSql, "^\s*insert\s+into\s+\[?(\w+)\]?\s+values\s*\((.*)\)\s*$", Shape)
-            If m.Success Then
-                Dim table As DataTable = TableOf(data, m.Groups(1).Value)
-                Dim names As String() = m.Groups(2).Value.Split(","c).Select(Function(n) n.Trim()).ToArray()
-                If names.Length <> table.Columns.Count Then Throw New InvalidOperationException("Column name or number of supplied values does not match table definition.")
-                For Each strName As String In names
-                    If parameters Is Nothing OrElse Not parameters.ContainsKey(strName) Then Throw New InvalidOperationException("Must declare the scalar variable """ & strName & """.")
-                Next
-                table.Rows.Add(names.Select(Function(n) parameters(n)).ToArray())
-                data.WriteXml(strFile, XmlWriteMode.WriteSchema)
-                Return 1
-            End If
-            m = Regex.Match(strSql, "^\s*grant\s+(\w+)\s+on\s+\[?(\w+)\]?\s+to\s+\[?(\w+)\]?\s*$", Shape)
-            If m.Success Then
-                Dim table As DataTable = TableOf(data, m.Groups(2).Value)
-                Dim strGrants As String = CStr(table.ExtendedProperties("Grants"))
-                table.ExtendedProperties("Grants") = If(strGrants Is Nothing, "", strGrants & "; ") & m.Groups(1).Value.ToUpper() & " TO " & m.Groups(3).Value
-                data.WriteXml(strFile, XmlWriteMode.WriteSchema)
-                Return -1
-            End If
-            Throw New InvalidOperationException("Incorrect syntax near '" & strSql.Trim().Split(" "c)(0) & "'.")
+            Dim nCount As Integer = Change(data, strSql, parameters)
+            data.WriteXml(FileOf(data.DataSetName), XmlWriteMode.WriteSchema)
+            Return nCount
         End SyncLock
+    End Function
+
+    ' Runs a statement that changes the database.
+    Private Function Change(data As DataSet, strSql As String, parameters As Dictionary(Of String, Object)) As Integer
+        Dim m As Match = Regex.Match(strSql, "^\s*drop\s+table\s+\[dbo\]\.\[(\w+)\]\s*$", Shape)
+        If m.Success Then
+            data.Tables.Remove(TableOf(data, m.Groups(1).Value))
+            Return -1
+        End If
+        m = Regex.Match(strSql, "^\s*create\s+table\s+\[dbo\]\.\[(\w+)\]\s*\((.*)\)\s*on\s+\[primary\]\s*$", Shape)
+        If m.Success Then
+            If data.Tables.Contains(m.Groups(1).Value) Then Throw New InvalidOperationException("There is already an object named '" & m.Groups(1).Value & "' in the database.")
+            Dim table As New DataTable(m.Groups(1).Value)
+            For Each strColumn As String In m.Groups(2).Value.Split(","c)
+                Dim c As Match = Regex.Match(strColumn, "^\s*\[(\w+)\]\s*\[nvarchar\]\s*\((\d+)\)(.*)$", Shape)
+                If Not c.Success Then Throw New InvalidOperationException("Incorrect syntax near '" & strColumn.Trim() & "'.")
+                table.Columns.Add(New DataColumn(c.Groups(1).Value, GetType(String)) With {
+                    .MaxLength = Integer.Parse(c.Groups(2).Value),
+                    .AllowDBNull = Not Regex.IsMatch(c.Groups(3).Value, "\bnot\s+null\b", Shape)})
+            Next
+            data.Tables.Add(table)
+            Return -1
+        End If
+        m = Regex.Match(strSql, "^\s*alter\s+table\s+\[dbo\]\.\[(\w+)\]\s+with\s+nocheck\s+add\s+constraint\s+\[(\w+)\]\s+primary\s+key\s+clustered\s*\(\s*\[(\w+)\]\s*\)\s*on\s+\[primary\]\s*$", Shape)
+        If m.Success Then
+            Dim table As DataTable = TableOf(data, m.Groups(1).Value)
+            table.Constraints.Add(New UniqueConstraint(m.Groups(2).Value, table.Columns(m.Groups(3).Value), True))
+            Return -1
+        End If
+        m = Regex.Match(strSql, "^\s*insert\s+into\s+\[?(\w+)\]?\s+values\s*\((.*)\)\s*$", Shape)
+        If m.Success Then
+            Dim table As DataTable = TableOf(data, m.Groups(1).Value)
+            Dim names As String() = m.Groups(2).Value.Split(","c).Select(Function(n) n.Trim()).ToArray()
+            If names.Length <> table.Columns.Count Then Throw New InvalidOperationException("Column name or number of supplied values does not match table definition.")
+            For Each strName As String In names
+                If parameters Is Nothing OrElse Not parameters.ContainsKey(strName) Then Throw New InvalidOperationException("Must declare the scalar variable """ & strName & """.")
+            Next
+            table.Rows.Add(names.Select(Function(n) parameters(n)).ToArray())
+            Return 1
+        End If
+        m = Regex.Match(strSql, "^\s*grant\s+(\w+)\s+on\s+\[?(\w+)\]?\s+to\s+\[?(\w+)\]?\s*$", Shape)
+        If m.Success Then
+            Dim table As DataTable = TableOf(data, m.Groups(2).Value)
+            Dim strGrants As String = CStr(table.ExtendedProperties("Grants"))
+            table.ExtendedProperties("Grants") = If(strGrants Is Nothing, "", strGrants & "; ") & m.Groups(1).Value.ToUpper() & " TO " & m.Groups(3).Value
+            Return -1
+        End If
+        Throw New InvalidOperationException("Incorrect syntax near '" & strSql.Trim().Split(" "c)(0) & "'.")
     End Function
 
     ' The database's DataSet, read from <database>.xml the first time it is used.
     Private Function Open(strDatabase As String) As DataSet
         If Not Databases.ContainsKey(strDatabase) Then
             Dim data As New DataSet(strDatabase)
-            Dim strFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, strDatabase & ".xml")
-            If File.Exists(strFile) Then data.ReadXml(strFile)
+            If File.Exists(FileOf(strDatabase)) Then data.ReadXml(FileOf(strDatabase))
             Databases(strDatabase) = data
         End If
         Return Databases(strDatabase)
+    End Function
+
+    Private Function FileOf(strDatabase As String) As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, strDatabase & ".xml")
     End Function
 
     ' Table names compare case-insensitively.
