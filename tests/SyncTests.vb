@@ -62,6 +62,8 @@ Public Class SyncTests
                 Assert.Equal(strCode, SearchCodeOf(program.Repository, strName))
                 Assert.Contains("New GUID assigned " & strCode & " to ", strOutput)
             Next
+            ' The write-back clears SystemName.
+            Assert.DoesNotContain(Service(program.Repository, "orders").<property>, Function(p) p.@name = "SystemName")
         End Using
 
         ' A row added between the runs is gone after the next one, which keeps every code.
