@@ -50,6 +50,17 @@ Public Class ManagementScope
     Friend Shared Function Named(elements As IEnumerable(Of XElement), name As String) As XElement
         Return elements.FirstOrDefault(Function(e) String.Equals(e.@name, name, StringComparison.OrdinalIgnoreCase))
     End Function
+
+    ' The definition of the named class; an unknown class throws.
+    Friend Shared Function ClassOf(document As XDocument, className As String) As XElement
+        Dim definition As XElement = Named(document.Root.<class>, className)
+        If definition Is Nothing Then Throw New KeyNotFoundException("Invalid class " & className)
+        Return definition
+    End Function
+
+    Friend Shared Function InstancesOf(document As XDocument, definition As XElement) As IEnumerable(Of XElement)
+        Return document.Root.<instance>.Where(Function(i) String.Equals(i.@class, definition.@name, StringComparison.OrdinalIgnoreCase))
+    End Function
 End Class
 
 Public Class ManagementObject
@@ -104,16 +115,14 @@ Public Class ManagementObject
         Dim m As Match = Regex.Match(Path.RelativePath, "^(\w+)\.(\w+)=([""'])(.*)\3$")
         If Not m.Success Then Throw New ArgumentException("Invalid object path " & Path.RelativePath)
         Load(m.Groups(1).Value)
-        Instance = Document.Root.<instance>.FirstOrDefault(
-            Function(i) String.Equals(i.@class, Definition.@name, StringComparison.OrdinalIgnoreCase) AndAlso
-                ManagementScope.Named(i.<property>, m.Groups(2).Value)?.Value = m.Groups(4).Value)
+        Instance = ManagementScope.InstancesOf(Document, Definition).FirstOrDefault(
+            Function(i) ManagementScope.Named(i.<property>, m.Groups(2).Value)?.Value = m.Groups(4).Value)
         If Instance Is Nothing Then Throw New KeyNotFoundException("Not found " & Path.RelativePath)
     End Sub
 
     Protected Sub Load(className As String)
         Document = Scope.Load()
-        Definition = ManagementScope.Named(Document.Root.<class>, className)
-        If Definition Is Nothing Then Throw New KeyNotFoundException("Invalid class " & className)
+        Definition = ManagementScope.ClassOf(Document, className)
     End Sub
 
     ' Stores the whole namespace: this instance's values, or this class's definition.
@@ -148,13 +157,10 @@ Public Class ManagementObjectSearcher
         Dim m As Match = Regex.Match(Query.QueryString, "^\s*select\s+\*\s+from\s+(\w+)\s*$", RegexOptions.IgnoreCase)
         If Not m.Success Then Throw New ArgumentException("Invalid query " & Query.QueryString)
         Dim doc As XDocument = Scope.Load()
-        Dim definition As XElement = ManagementScope.Named(doc.Root.<class>, m.Groups(1).Value)
-        If definition Is Nothing Then Throw New KeyNotFoundException("Invalid class " & m.Groups(1).Value)
+        Dim definition As XElement = ManagementScope.ClassOf(doc, m.Groups(1).Value)
         Dim result As New ManagementObjectCollection
-        For Each instance As XElement In doc.Root.<instance>
-            If String.Equals(instance.@class, definition.@name, StringComparison.OrdinalIgnoreCase) Then
-                result.Add(New ManagementObject(Scope, doc, definition, instance))
-            End If
+        For Each instance As XElement In ManagementScope.InstancesOf(doc, definition)
+            result.Add(New ManagementObject(Scope, doc, definition, instance))
         Next
         Return result
     End Function
