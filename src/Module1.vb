@@ -416,7 +416,8 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' Reads every OV_Service. SDSearchCode stays Nothing wherever the property is unset.
+    ''' Reads every OV_Service. SDSearchCode stays Nothing wherever the property is unset, and an
+    ''' unset Caption becomes an empty string.
     ''' </summary>
     Function GetOVServiceList() As OV_Service()
         Dim objMO As ManagementObject
@@ -439,7 +440,7 @@ Module Module1
 
         For Each objMO In objMOC
             Dim objOVService As New OV_Service
-            objOVService.ServiceCaption = CStr(objMO("Caption"))
+            objOVService.ServiceCaption = Convert.ToString(objMO("Caption"))
             objOVService.ServiceDescription = CStr(objMO("Description"))
             objOVService.ServiceID = CStr(objMO("Name"))
             objOVService.HostPath = CStr(objMO("HostPath"))

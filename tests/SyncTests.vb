@@ -50,6 +50,8 @@ Public Class SyncTests
                 Sub(r)
                     Service(r, "shop").Add(<property name="SDSearchCode"><%= strKept %></property>)
                     Service(r, "orders").Add(<property name="SDSearchCode">SD-0000-0000-0000-0</property>)
+                    ' A service without a Caption still gets its row and a new code.
+                    Service(r, "orders").<property>.Single(Function(p) p.@name = "Caption").Remove()
                 End Sub)
             Dim strOutput As String = program.Run()
             data = server.Database
@@ -62,6 +64,7 @@ Public Class SyncTests
                 Assert.Equal(strCode, SearchCodeOf(program.Repository, strName))
                 Assert.Contains("New GUID assigned " & strCode & " to ", strOutput)
             Next
+            Assert.Equal("", services.Rows.Find("OV_Service.Name=""orders""")("DisplayName"))
             ' The write-back clears SystemName.
             Assert.DoesNotContain(Service(program.Repository, "orders").<property>, Function(p) p.@name = "SystemName")
         End Using
