@@ -391,13 +391,13 @@ Module Module1
             objOVManagedNode.OSVer = CStr(objMO("OSVersion"))
             objOVManagedNode.OSType = GetQualifierText(objMO.Properties("OSType"))
             objOVManagedNode.SysType = GetQualifierText(objMO.Properties("SystemType"))
-            objOVManagedNode.Path = objMO.Path.RelativePath.ToString
+            objOVManagedNode.Path = objMO.Path.RelativePath
 
             objOVManagedNode.PrimaryNodeName = CStr(objMO("PrimaryNodeName"))
             ' ElementPath holds the node's relative path inside a double-quoted key, so the path's
             ' own double quotes become single quotes. For example, Name="n1" in the node path
             ' becomes Name='n1' inside the state key.
-            Dim strSeverityPath As String = "OV_ElementState.ElementPath=""" + Convert.ToString(objMO.Path.RelativePath.Replace("""", "'")) + """"
+            Dim strSeverityPath As String = "OV_ElementState.ElementPath=""" + objMO.Path.RelativePath.Replace("""", "'") + """"
 
             Dim objElementState As ManagementObject = New ManagementObject(strSeverityPath)
             objElementState.Scope = objMS
@@ -445,7 +445,7 @@ Module Module1
             objOVService.ServiceID = CStr(objMO("Name"))
             objOVService.HostPath = CStr(objMO("HostPath"))
             objOVService.ServiceType = CStr(objMO("ServiceTypeID"))
-            objOVService.Path = objMO.Path.RelativePath.ToString
+            objOVService.Path = objMO.Path.RelativePath
             objOVService.SDSearchCode = CStr(objMO("SDSearchCode"))
             
             alRetVal.Add(objOVService)
@@ -477,7 +477,7 @@ Module Module1
             objOVNodeGroup.Caption = CStr(objMO("Caption"))
             objOVNodeGroup.Description = CStr(objMO("Description"))
             objOVNodeGroup.ID = CStr(objMO("Name"))
-            objOVNodeGroup.Path = objMO.Path.RelativePath.ToString
+            objOVNodeGroup.Path = objMO.Path.RelativePath
 
             alRetVal.Add(objOVNodeGroup)
         Next
