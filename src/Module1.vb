@@ -598,13 +598,13 @@ Module Module1
         Dim qdValues As QualifierData = qdCol("Values")
 
         Dim key As Object
-        Dim col As String() = CType(qdValueMap.Value, String())
-        Dim col2 As String() = CType(qdValues.Value, String())
+        Dim aValueMap As String() = CType(qdValueMap.Value, String())
+        Dim aValues As String() = CType(qdValues.Value, String())
         ' ValueMap and Values are parallel arrays: the Nth map entry pairs with the Nth display
         ' text. A duplicate ValueMap entry makes Hashtable.Add throw, and a Values array shorter
         ' than ValueMap throws IndexOutOfRangeException. Either one aborts the whole run.
-        For Each key In col
-            keyValue.Add(key, col2(intCount))
+        For Each key In aValueMap
+            keyValue.Add(key, aValues(intCount))
             intCount += 1
         Next
 
